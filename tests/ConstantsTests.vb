@@ -23,7 +23,7 @@ Public Class ConstantsTests
     <Fact>
     Public Sub BuildQueryStringEncodesTheValue()
         Assert.Equal("Checkin.aspx?vid=7", Constants.BuildQueryString("Checkin.aspx", "vid", "7"))
-        Assert.Equal("Page.aspx?q=a+b%26c", Constants.BuildQueryString("Page.aspx", "q", "a b&c"))
+        Assert.Equal("Page.aspx?q=a%20b%26c", Constants.BuildQueryString("Page.aspx", "q", "a b&c"))
     End Sub
 
 End Class

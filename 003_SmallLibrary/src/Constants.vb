@@ -33,7 +33,7 @@ Public Module Constants
 
     'Link to a page with one query string value, such as Checkin.aspx?vid=7
     Public Function BuildQueryString(ByVal sPage As String, ByVal sKey As String, ByVal sValue As String) As String
-        Return sPage & "?" & sKey & "=" & System.Web.HttpUtility.UrlEncode(sValue)
+        Return sPage & "?" & sKey & "=" & Uri.EscapeDataString(sValue)
     End Function
 
 End Module
