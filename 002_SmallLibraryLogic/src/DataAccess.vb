@@ -29,6 +29,7 @@ Public Class DataAccess
     End Sub
 
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Dim configurationAppSettings As System.Configuration.AppSettingsReader = New System.Configuration.AppSettingsReader
         Me.dbConnection = New System.Data.SqlClient.SqlConnection
         Me.cmdGetPatronId = New System.Data.SqlClient.SqlCommand
         Me.cmdInsertPatron = New System.Data.SqlClient.SqlCommand
@@ -43,8 +44,7 @@ Public Class DataAccess
         '
         'dbConnection
         '
-        Me.dbConnection.ConnectionString = "initial catalog=SmallLibrary;integrated security=SSPI;persist security info=False" & _
-        ";workstation id=workstation.example;packet size=4096"
+        Me.dbConnection.ConnectionString = CType(configurationAppSettings.GetValue("dbConnection.ConnectionString", GetType(System.String)), String)
         '
         'cmdGetPatronId
         '
