@@ -80,11 +80,9 @@ End Class
 
 Public Class NSApplication
     Friend ReadOnly Instance As NSInstance
-    Friend ReadOnly Name As String
 
     Public Sub New(ByVal nsInstance As NSInstance, ByVal applicationName As String)
         Instance = nsInstance
-        Name = applicationName
     End Sub
 End Class
 
