@@ -56,6 +56,8 @@ Friend Class TdsConnection
     Private Const NVARCHAR As Byte = &HE7, INTN As Byte = &H26
     ' SQL_Latin1_General_CP1_CI_AS
     Private Shared ReadOnly collation() As Byte = {&H9, &H4, &HD0, &H0, &H34}
+    ' 11.0.3128, as PRELOGIN and LOGINACK give it
+    Private Shared ReadOnly version() As Byte = {&HB, &H0, &HC, &H38}
 
     Private ReadOnly stream As Stream
     Private ReadOnly postgreSql As String
@@ -155,7 +157,7 @@ Friend Class TdsConnection
     ''' Options VERSION, ENCRYPTION (not supported), INSTOPT and MARS (off), then the terminator.
     ''' </summary>
     Private Shared Sub PreLogin(ByVal answer As TdsWriter)
-        Dim options()() As Byte = {New Byte() {&HB, &H0, &HC, &H38, &H0, &H0}, New Byte() {&H2}, New Byte() {&H0}, New Byte() {&H0}}
+        Dim options()() As Byte = {version.Concat(New Byte(1) {}).ToArray(), New Byte() {&H2}, New Byte() {&H0}, New Byte() {&H0}}
         Dim offset As Integer = options.Length * 5 + 1
         For index As Integer = 0 To options.Length - 1
             answer.Write(CByte(index))
@@ -193,7 +195,7 @@ Friend Class TdsConnection
         ack.Write(CByte(1))
         ack.Write(New Byte() {&H74, &H0, &H0, &H4})
         ack.Write(ack.BVarChar("SmallLibrary SQL Server stand-in"))
-        ack.Write(New Byte() {&HB, &H0, &HC, &H38})
+        ack.Write(version)
         answer.Token(&HAD, ack.ToArray())
         answer.Done(&HFD, &H0, 0)
         Return True
@@ -223,20 +225,21 @@ Friend Class TdsConnection
             parameters.Add(message.Parameter())
         End While
 
-        Dim command As New NpgsqlCommand With {.Connection = database}
-        Dim arguments As New List(Of String)
-        For Each parameter As TdsParameter In parameters.Where(Function(p) Not p.Output)
-            arguments.Add(Quote(parameter.Name.TrimStart("@"c)) & " => @p" & arguments.Count)
-            command.Parameters.AddWithValue("p" & (arguments.Count - 1), If(parameter.Value, DBNull.Value))
-        Next
-        command.CommandText = "SELECT * FROM " & Quote(procedure) & "(" & String.Join(", ", arguments) & ")"
-
         Dim row As New Dictionary(Of String, Object)
-        Using reader As NpgsqlDataReader = command.ExecuteReader()
-            reader.Read()
-            For column As Integer = 0 To reader.FieldCount - 1
-                row(reader.GetName(column)) = If(reader.IsDBNull(column), Nothing, reader.GetValue(column))
+        Using command As New NpgsqlCommand With {.Connection = database}
+            Dim arguments As New List(Of String)
+            For Each parameter As TdsParameter In parameters.Where(Function(p) Not p.Output)
+                arguments.Add(Quote(parameter.Name.TrimStart("@"c)) & " => @p" & arguments.Count)
+                command.Parameters.AddWithValue("p" & (arguments.Count - 1), If(parameter.Value, DBNull.Value))
             Next
+            command.CommandText = "SELECT * FROM " & Quote(procedure) & "(" & String.Join(", ", arguments) & ")"
+
+            Using reader As NpgsqlDataReader = command.ExecuteReader()
+                reader.Read()
+                For column As Integer = 0 To reader.FieldCount - 1
+                    row(reader.GetName(column)) = If(reader.IsDBNull(column), Nothing, reader.GetValue(column))
+                Next
+            End Using
         End Using
 
         If row.ContainsKey("XML") Then WriteXml(answer, CStr(row("XML")))
