@@ -13,7 +13,7 @@ Public Class BusinessLogic
     Public Function SubmitCheckInEvent(ByVal volumeId As Integer, ByVal patronId As Integer, _
         ByVal holdId As Integer, ByVal titleId As Integer, ByVal theTitle As String) As Long
         Dim result As Long = 0
-        Dim myEventCollector As EventCollector
+        Dim myEventCollector As EventCollector = Nothing
         Try
             Dim myNSInstance As NSInstance = New NSInstance(Constants.INSTANCE_NAME)
             Dim myNSApplication As NSApplication = New NSApplication(myNSInstance, Constants.APPLICATION_NAME)
@@ -42,8 +42,8 @@ Public Class BusinessLogic
             result = myEventCollector.Commit()
 
         Catch unhandledException As Exception
-            ' Abort the write operation if an exception occurs
-            myEventCollector.Abort()
+            ' Abort the write operation if an exception occurs after the collector is made
+            If Not myEventCollector Is Nothing Then myEventCollector.Abort()
         End Try
         Return result
     End Function
