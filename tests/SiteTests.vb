@@ -78,6 +78,11 @@ Public Class SiteTests
         Assert.Equal("Collection.aspx", browser.Submit("btnSave", "txtEmail", "second@example.com"))
         Assert.Contains("<Email>second@example.com</Email>", logic.GetPatron(patronId, code))
         Assert.Equal("second@example.com", NotificationLogicTests.Stored("SubscriberDevice", patronId).Single()("DeviceAddress"))
+
+        ' A patron no longer on file gets the page with an empty box.
+        SmallLibraryLogicTests.Execute("DELETE FROM patron WHERE id = @id", patronId)
+        browser.Open("Contact.aspx")
+        Assert.Equal("", browser.Value("txtEmail"))
     End Sub
 
     <Fact>

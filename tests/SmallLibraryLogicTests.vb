@@ -47,10 +47,17 @@ Public Class SmallLibraryLogicTests
     End Function
 
     Friend Shared Sub MakeOverdue(ByVal volumeId As Integer)
+        Execute("UPDATE loan SET due = current_date - 1 WHERE volume_id = @id AND returned IS NULL", volumeId)
+    End Sub
+
+    ''' <summary>
+    ''' Runs a statement with one @id on the database itself, for what no procedure does.
+    ''' </summary>
+    Friend Shared Sub Execute(ByVal statement As String, ByVal id As Integer)
         Using connection As New Npgsql.NpgsqlConnection(ConfigurationManager.AppSettings("PostgreSql.ConnectionString"))
             connection.Open()
-            Using command As New Npgsql.NpgsqlCommand("UPDATE loan SET due = current_date - 1 WHERE volume_id = @volume AND returned IS NULL", connection)
-                command.Parameters.AddWithValue("volume", volumeId)
+            Using command As New Npgsql.NpgsqlCommand(statement, connection)
+                command.Parameters.AddWithValue("id", id)
                 command.ExecuteNonQuery()
             End Using
         End Using

@@ -163,6 +163,10 @@ Public Class ContactPage
 
         'Get patron dataset
         objPatrons = GetPatronDataSet(iPatronId)
+        'No dataset when the patron is not found or the lookup fails: leave the email empty
+        If objPatrons Is Nothing Then
+            Return String.Empty
+        End If
 
         'Load values into patron row 
         objPatronRow = CType((objPatrons.Patron.Rows(0)), Patrons.PatronRow)
