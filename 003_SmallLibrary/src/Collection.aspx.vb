@@ -119,6 +119,7 @@ Public Class CollectionPage
         Catch ex As Exception
             'Something went wrong with creating or opening the connection
             'to the database.
+            iReturnCode = 2001
         Finally
             businessTier = Nothing
         End Try

@@ -293,6 +293,7 @@ Public Class ContactPage
             'Update email in web database
             objLogic.UpdateEmail(iPatronId, sEmail, iSavedEmailCode)
         Catch ex As Exception
+            iSavedEmailCode = 2001
 
         Finally
             objLogic = Nothing
@@ -341,6 +342,7 @@ Public Class ContactPage
             'Insert patron in web database
             objLogic.InsertPatron(sName, sEmail, iSavedPatronId, iSavedEmailCode)
         Catch ex As Exception
+            iSavedEmailCode = 2001
 
         Finally
             objLogic = Nothing

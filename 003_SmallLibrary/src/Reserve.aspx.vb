@@ -65,6 +65,7 @@ Public Class ReservePage
         Catch ex As Exception
             'Something went wrong with creating or opening the connection
             'to the database.
+            iReturnCode = 2001
         Finally
             businessTier = Nothing
         End Try
