@@ -268,6 +268,8 @@ Public Class ContactPage
         'If patron is not logged in
         'Validate name and create new account
         If iPatronId = 0 Then
+            'Keep the name for the form, as an invalid email redirects at once
+            Session.Add("Name", sName)
             ValidateEmail(sEmail)
             ValidateNameLength(sName)
             SaveNewAccount(sName, sEmail)
