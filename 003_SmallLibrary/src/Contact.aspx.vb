@@ -42,9 +42,7 @@ Public Class ContactPage
     'Otherwise go back to login webpage
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
 
-        Dim bIsPatronNameVisible As Boolean = True
-
-        If lblPatronName.Visible = bIsPatronNameVisible Then
+        If lblPatronName.Visible Then
             Response.Redirect("Collection.aspx")
         Else
             Response.Redirect("Default.aspx")
@@ -90,7 +88,6 @@ Public Class ContactPage
         txtEmail.Text = "someone@example.com"
 
         Dim sEmail As String
-        Dim iPatronIdFromEmail As Integer
 
         'If a code has been passed
         If (iReturnCode > 0) Then
@@ -137,8 +134,7 @@ Public Class ContactPage
                 'and get their email to autopopulate the box
                 lblPatronName.Visible = True
                 lblPatronName.Text = Session("Name")
-                iPatronIdFromEmail = Session("PatronId")
-                sEmail = GetPatronEmail(iPatronIdFromEmail)
+                sEmail = GetPatronEmail(iPatronId)
                 txtEmail.Text = sEmail
                 Session.Add("Email", sEmail)
             End If
