@@ -188,7 +188,6 @@ Public Class ContactPage
         Dim objPatrons As New Patrons
         Dim objLogic As New SmallLibraryLogic.BusinessLogic
         Dim objDocument As New System.Xml.XmlDocument
-        Dim objSqlDataReader As System.Data.SqlClient.SqlDataReader
         Dim objRootElement As System.Xml.XmlAttribute
         Dim objStringReader As System.IO.StringReader
         Dim sSqlDataAsXml As String
